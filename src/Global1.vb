@@ -17,7 +17,7 @@ Imports Avalara.AvaTax.RestClient
 ''' </summary>
 Module Global1
     Public gblEventLogName As String = "AvaTaxEventLog"
-    Public gblLocalEventLog As EventLog
+    Public gblLocalEventLog As New EventLog(gblEventLogName, ".", My.Application.Info.Title)
     Friend gblApplicationName As String = My.Application.Info.Title
     Friend gblDevelopmentMode As Boolean = False
 
@@ -205,6 +205,26 @@ Module Global1
         End If
         Return AppPath
     End Function
+
+    ''' <summary>
+    ''' Fills gblShipOptions, at most its ten slots, from ShipOptions.xml in the add-on's folder,
+    ''' whose ShipOption elements hold ShipMethod and TaxCode. Without the file every slot is empty.
+    ''' </summary>
+    Friend Sub ReadXMLShipOptions()
+        Dim FileName As String = GetAppPath() & "\ShipOptions.xml"
+        ReDim gblShipOptions(9)
+        If Not System.IO.File.Exists(FileName) Then Exit Sub
+        Try
+            Dim Slot As Integer = 0
+            For Each Element In System.Xml.Linq.XDocument.Parse(System.IO.File.ReadAllText(FileName)).Root.<ShipOption>.Take(10)
+                gblShipOptions(Slot).ShipMethod = Element.<ShipMethod>.Value
+                gblShipOptions(Slot).TaxCode = Element.<TaxCode>.Value
+                Slot = Slot + 1
+            Next
+        Catch ex As Exception
+            MsgBox("Error reading ShipOptions.xml at " & FileName & vbCrLf & ex.Message)
+        End Try
+    End Sub
 
     Friend gblStatusText As String = ""
     Friend gblNumberOfItemTaxCodeRecords As Integer = 0
@@ -533,9 +553,9 @@ Module Global1
         Dim Line As String = ""
         Dim CompanyID As Integer
         Dim Id As Double
-        Dim MyPath As String = Path.ToUpper
-        ' The path is uppercased first, so the check for the file name ignores case.
-        If MyPath.EndsWith("VERSION.TXT") = False Then MyPath = MyPath & "\VERSION.TXT"
+        Dim MyPath As String = Path
+        ' Only the check for the file name ignores case; the path is opened as given.
+        If MyPath.ToUpper.EndsWith("VERSION.TXT") = False Then MyPath = MyPath & "\VERSION.TXT"
         Try
             Dim fs As New System.IO.StreamReader(MyPath)
             Line = fs.ReadLine
