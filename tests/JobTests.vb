@@ -23,6 +23,10 @@ Friend Module TestCompany
         Return Folder
     End Function
 
+    Friend Sub CommitOnService(ByVal t As Transaction)
+        gblLocalClient.CommitTransaction(gblSage50CompanyCode, t.CustomerID & ":" & t.Reference, DocumentType.Any, New CommitTransactionModel With {.commit = True})
+    End Sub
+
     Friend Function StoredTax(ByVal Folder As String, ByVal Record As Integer) As String
         Return XDocument.Load(IO.Path.Combine(Folder, "Company.xml")).Root.<Transaction>(Record - 1).@Tax
     End Function
@@ -93,7 +97,7 @@ Public Class JobTests
         Unknown.RestID = 999999
         Unknown.MyStatus = "Saved"
         gblTransactions.Add(Unknown)
-        gblLocalClient.CommitTransaction(gblSage50CompanyCode, gblTransactions(0).CustomerID & ":" & gblTransactions(0).Reference, DocumentType.Any, New CommitTransactionModel With {.commit = True})
+        CommitOnService(gblTransactions(0))
         UpdateDisplayedTransactions()
         Assert.Equal({"Committed", "Saved", "Tax Computed", "New"}, gblTransactions.Select(Function(t) t.MyStatus))
         Assert.Equal("Committed", gblTransactions(0).RestStatus)

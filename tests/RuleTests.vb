@@ -158,7 +158,7 @@ Public Class RuleTests
         Assert.Equal("0.00", StoredTax(Folder, 2))
         Assert.Equal("2 AvaTax transactions processed successfully.  0 Sage50 transactions updated.", ComputeTaxes(Models))
         Dim Invoice As Transaction = gblTransactions(0)
-        gblLocalClient.CommitTransaction(gblSage50CompanyCode, Invoice.CustomerID & ":" & Invoice.Reference, DocumentType.Any, New CommitTransactionModel With {.commit = True})
+        CommitOnService(Invoice)
         Invoice.MyStatus = "Committed"
         gblTransactions(0) = Invoice
         Assert.Equal("1 AvaTax transactions processed successfully.  0 Sage50 transactions updated.", ComputeTaxes(Models))
