@@ -283,7 +283,11 @@ Module AvalaraOperations
                     ' success nor failure and are never written back.
                     If TransactionPosted = True Then
                         ' An already posted transaction can't be reposted.
-                        oTransaction = gblLocalClient.GetTransactionById(.RestID, Nothing)
+                        Try
+                            oTransaction = gblLocalClient.GetTransactionById(.RestID, Nothing)
+                        Catch ex As Exception
+                            AddDebugLine("Get Transaction info failed for Transaction " & ToPost.code & ": " & ex.Message)
+                        End Try
                     Else
                         'Compute the tax and get the resulting SalesInvoice
                         gblTotalOriginalTax = .Tax
@@ -309,10 +313,14 @@ Module AvalaraOperations
                                     Case "Calculate only"
                                     Case "Unposted"
                                     Case Else
-                                        Dim UncommittedTransaction As TransactionModel = gblLocalClient.GetTransactionById(.RestID, Nothing)
-                                        If UncommittedTransaction IsNot Nothing Then
-                                            UncommittedTransaction = gblLocalClient.UncommitTransaction(gblSage50CompanyCode, UncommittedTransaction.code, UncommittedTransaction.type.Value)
-                                        End If
+                                        Try
+                                            Dim UncommittedTransaction As TransactionModel = gblLocalClient.GetTransactionById(.RestID, Nothing)
+                                            If UncommittedTransaction IsNot Nothing Then
+                                                UncommittedTransaction = gblLocalClient.UncommitTransaction(gblSage50CompanyCode, UncommittedTransaction.code, UncommittedTransaction.type.Value)
+                                            End If
+                                        Catch ex As Exception
+                                            AddDebugLine("Uncommit failed for Transaction " & ToPost.code & ": " & ex.Message)
+                                        End Try
                                 End Select
                         End Select
                         'Calculate tax for new
@@ -357,11 +365,15 @@ Module AvalaraOperations
                             ' After a failed or skipped call, the saved server document is fetched
                             ' by RestID so the caller still receives its totals. A RestID of 0
                             ' means there is nothing to fetch, and oTransaction keeps whatever it
-                            ' already held.
+                            ' already held, as it does when the fetch fails too.
                             If rt.RestID <> 0 Then
                                 'Retrieve the existing Avalara transaction in order to get the total tax
                                 AddDebugLine("After error get Transaction info from Avatax Server")
-                                oTransaction = gblLocalClient.GetTransactionById(rt.RestID, Nothing)
+                                Try
+                                    oTransaction = gblLocalClient.GetTransactionById(rt.RestID, Nothing)
+                                Catch ex As Exception
+                                    AddDebugLine("Get Transaction info failed for Transaction " & ToPost.code & ": " & ex.Message)
+                                End Try
                             End If
                         Else
                             FetchSuccess = FetchSuccess + 1

@@ -75,6 +75,17 @@ Public Class JobTests
         Assert.Equal(0, gblTransactions(2).RestID)
         Assert.Equal("17.23", StoredTax(Folder, 1))
         Assert.Equal("0.00", StoredTax(Folder, 3))
+        Dim Unknown As Transaction = gblTransactions(0)
+        Unknown.RestID = 999999
+        For Each Status As String In {"Cancelled", "Committed"}
+            Unknown.MyStatus = Status
+            gblTransactions.Add(Unknown)
+        Next
+        Unknown.RestStatus = "Committed"
+        Unknown.MyStatus = "Saved"
+        gblTransactions.Add(Unknown)
+        Assert.Equal("4 AvaTax transactions processed successfully.  0 Sage50 transactions updated.", ComputeTaxes(Models))
+        Assert.Equal(6, gblTransactions.Count)
         gblTransactions = New List(Of Transaction)
         Assert.Equal("No transaction selected", ComputeTaxes(Models))
     End Sub
