@@ -547,7 +547,8 @@ Module Global1
     ''' Reads the first line of VERSION.TXT in the given folder, or the file itself when the path
     ''' already ends with that name, turns it into a number and derives a version and a flavor
     ''' label. Values below 9 return early with flavor "Accounting" and no version suffix; later
-    ''' ones pick the flavor from the digits after the version part and append the version.
+    ''' ones pick the flavor from the digits after the version part and append the version. When
+    ''' the file can't be read, the error is shown and Flavor and Version keep what they held.
     ''' </summary>
     Public Sub VersionInfo(Path As String, ByRef Flavor As String, ByRef Version As Double)
         Dim Line As String = ""
@@ -562,6 +563,7 @@ Module Global1
             fs.Close()
         Catch ex As Exception
             MsgBox("Error reading VERSION.TXT at " & MyPath & vbCrLf & ex.Message)
+            Exit Sub
         End Try
         ' A leading F is dropped so Val can read the number that follows.
         If Line.StartsWith("F") Then
