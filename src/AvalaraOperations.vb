@@ -14,7 +14,7 @@ Module AvalaraOperations
     Friend Sub InitializeClientService()
 
         'Initialize client service with the correct machine name
-        Dim lngID As Integer
+        Dim AccountID As Integer
         ' Replaces any previous client, picks the environment by exact match on "Production" (any
         ' other value means Sandbox), sets credentials, then pings the server. Failures only show
         ' messages and nothing is returned, so callers cannot tell from here whether the client
@@ -30,20 +30,20 @@ Module AvalaraOperations
             Else
                 gblLocalClient = New LocalClient(gblSpecialName, gblPluginVersion, System.Environment.MachineName, AvaTaxEnvironment.Sandbox)
             End If
-            lngID = 0
+            AccountID = 0
             Try
                 ' A non-numeric account setting makes CInt throw, and the account ID falls back to
                 ' 0: "12345" gives 12345, but "12a" gives 0.
-                lngID = CInt(gblAvalaraAccount)
+                AccountID = CInt(gblAvalaraAccount)
             Catch ex As Exception
-                lngID = 0
+                AccountID = 0
             End Try
             ' Only the exact value "UsernamePassword" selects user credentials; any other method
             ' pairs the numeric account ID with the license key.
             If gblAvalaraSecurityMethod = "UsernamePassword" Then
                 gblLocalClient.WithSecurity(gblAvalaraUsername, gblAvalaraPassword)
             Else
-                gblLocalClient.WithSecurity(lngID, gblAvalaraKey)
+                gblLocalClient.WithSecurity(AccountID, gblAvalaraKey)
             End If
         Catch ex As AvaTaxError
             ShowAvataxError("Initializing client service", ex)
@@ -88,7 +88,7 @@ Module AvalaraOperations
         Dim MyShipToAddress As AddressLocationInfo
         Dim MyShipFromAddress As AddressLocationInfo
         Dim LineData As List(Of LineItemModel)
-        Dim LineIndex As Integer
+        Dim OriginalInvoiceRecord As Integer
         Dim RealTransID As Integer
 
         ' Create and post a new sales tax transaction  
@@ -188,10 +188,10 @@ Module AvalaraOperations
                     ' The original-invoice record number comes from the lines' ref1, and the last
                     ' non-empty value wins: ref1 values "", "42", "" give 42. A result of 0 means
                     ' no line named one.
-                    LineIndex = 0
+                    OriginalInvoiceRecord = 0
                     If LineData IsNot Nothing Then
                         For Each LData In LineData
-                            If LData.ref1 <> "" Then LineIndex = CInt(LData.ref1)
+                            If LData.ref1 <> "" Then OriginalInvoiceRecord = CInt(LData.ref1)
                         Next
                     End If
 
@@ -210,11 +210,11 @@ Module AvalaraOperations
                                 ' The tax date is overridden only when a line named an original
                                 ' record. The return is then taxed as of that record's date, while
                                 ' .date below stays the memo's own date.
-                                If LineIndex <> 0 Then
+                                If OriginalInvoiceRecord <> 0 Then
                                     'If this is a credit memo, set its taxDate to the invoice date of the original sale
                                     Dim o As New TaxOverrideModel
                                     Dim od As DateTime
-                                    od = SourceSoftware.GetTrxDate(LineIndex)
+                                    od = SourceSoftware.GetTrxDate(OriginalInvoiceRecord)
                                     o.taxDate = od
                                     o.type = TaxOverrideType.TaxDate
                                     o.reason = "Sales Credit Memo"
@@ -378,12 +378,12 @@ Module AvalaraOperations
                         Else
                             FetchSuccess = FetchSuccess + 1
                             Dim UpdatingOriginalInvoice As Boolean = False
-                            Dim RetrievedTaxFormStatus As String
-                            Dim oldTax As Double = rt.Amount
+                            Dim RetrievedTaxFormType As String
+                            Dim OldAmount As Double = rt.Amount
                             ' The document is written back when either the gross amount or the tax
                             ' differs. For example, a stored amount of 107 against a server total
                             ' of 100 + 8 = 108 triggers it even if the tax itself is unchanged.
-                            If oldTax <> (oTransaction.totalAmount + oTransaction.totalTax) Then
+                            If OldAmount <> (oTransaction.totalAmount + oTransaction.totalTax) Then
                                 UpdatingOriginalInvoice = True
                             End If
                             'This was a successful call - get the resulting tax
@@ -396,16 +396,16 @@ Module AvalaraOperations
                                 gblStatusText = gblStatusText & " " & oTransaction.totalTax
                                 rt.RestStatus = CInt(oTransaction.status)
 
-                                RetrievedTaxFormStatus = .MyType
-                                rt.MyType = RetrievedTaxFormStatus
+                                RetrievedTaxFormType = .MyType
+                                rt.MyType = RetrievedTaxFormType
                                 ' Invoice-type entries that are not Unposted become Saved. Quotes,
                                 ' proposals, sales orders and any Unposted entry become Tax
                                 ' Computed, and other types keep their current status. Because of
                                 ' this test order, an Unposted invoice fails the first test and
                                 ' falls through to Tax Computed.
-                                If (RetrievedTaxFormStatus = "Sales Invoice" Or RetrievedTaxFormStatus = "Sales from Proposal" Or RetrievedTaxFormStatus = "Sales Credit Memo" Or RetrievedTaxFormStatus = "Receipt") And rt.MyStatus <> "Unposted" Then
+                                If (RetrievedTaxFormType = "Sales Invoice" Or RetrievedTaxFormType = "Sales from Proposal" Or RetrievedTaxFormType = "Sales Credit Memo" Or RetrievedTaxFormType = "Receipt") And rt.MyStatus <> "Unposted" Then
                                     rt.MyStatus = "Saved"
-                                ElseIf RetrievedTaxFormStatus = "Proposal" Or RetrievedTaxFormStatus = "Quote" Or RetrievedTaxFormStatus = "Sales Order" Or rt.MyStatus = "Unposted" Then
+                                ElseIf RetrievedTaxFormType = "Proposal" Or RetrievedTaxFormType = "Quote" Or RetrievedTaxFormType = "Sales Order" Or rt.MyStatus = "Unposted" Then
                                     rt.MyStatus = "Tax Computed"
                                 Else
                                     rt.MyStatus = .MyStatus

@@ -536,11 +536,11 @@ Module Global1
     ''' Returns only the numeric version that VersionInfo computes and discards the flavor text.
     ''' </summary>
     Friend Function PeachtreeVersion(ByVal Filename As String) As Double
-        Dim i As Double = 0.0
-        Dim x As String = ""
+        Dim Version As Double = 0.0
+        Dim Flavor As String = ""
 
-        VersionInfo(Filename, x, i)
-        Return i
+        VersionInfo(Filename, Flavor, Version)
+        Return Version
     End Function
 
     ''' <summary>
