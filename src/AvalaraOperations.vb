@@ -596,7 +596,7 @@ SkipCommit:
     ''' <summary>
     ''' Refreshes each entry from the server and rebuilds gblTransactions. Entries without a RestID
     ''' pass through untouched. Entries the server returns Nothing for, or that raise an AvaTax
-    ''' error, are reset to New. Entries whose server status equals 5 are left out, as is an entry
+    ''' error, are reset to New. Entries whose server status is Adjusted are left out, as is an entry
     ''' hitting any other exception, which also shows a message unless gblIgnoreError4 is set.
     ''' </summary>
     Friend Sub UpdateDisplayedTransactions()
@@ -621,7 +621,7 @@ SkipCommit:
                         ' server document.
                         t.RestStatus = obj.status.ToString
                         t.MyStatus = obj.status.ToString
-                        If obj.status <> 5 Then nt.Add(t)
+                        If obj.status <> DocumentStatus.Adjusted Then nt.Add(t)
                     End If
 
                 Catch ex As AvaTaxError
